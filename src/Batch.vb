@@ -11,9 +11,9 @@ Public Class Batch
     Private accountobj As New Accounts
     Private shipviaobj As New SHIPVIA
     Private objSaveShipment As New SaveShipment
+    Private IsSupplier As String = String.Empty
     Public Sub statBatch()
         Dim Currentbatchid As String = String.Empty
-        Dim IsSupplier As String = String.Empty
         Dim PLANTID As String = String.Empty
         Dim autoid As String = String.Empty
         Dim CARRIER_ID As String = String.Empty
@@ -364,9 +364,13 @@ Public Class Batch
     Public Sub UpdateErrorInfo(ByVal ID As String, ByVal strErrorMessage As String)
         Dim strsql As String = String.Empty
         Using sqlConnToUpdate As New SqlConnection(connectionstring)
-            ' Only XCARRIER_BATCH_SHIPMENTS is updated, for supplier batches as well as company
-            ' batches.
-            strsql = "update XCARRIER_BATCH_SHIPMENTS set ERROR_DESC=@ERROR_DESC  where ID=@ID "
+            ' A supplier batch's rows are in XCARRIER_SUPPLIER_BATCH_SHIPMENTS, a company
+            ' batch's in XCARRIER_BATCH_SHIPMENTS.
+            If IsSupplier.ToUpper = "TRUE" Then
+                strsql = "update XCARRIER_SUPPLIER_BATCH_SHIPMENTS set ERROR_DESC=@ERROR_DESC  where ID=@ID "
+            Else
+                strsql = "update XCARRIER_BATCH_SHIPMENTS set ERROR_DESC=@ERROR_DESC  where ID=@ID "
+            End If
             sqlConnToUpdate.Open()
             Dim cmdUpdateLocation As New SqlCommand(strsql, sqlConnToUpdate)
             cmdUpdateLocation.Parameters.AddWithValue("@ERROR_DESC", If(strErrorMessage, String.Empty))

@@ -185,7 +185,7 @@ Public Class BatchCancel
                             wmsobj.SUPPLIER_PLANTID = SUPPLIERPLANTID
                             wmsobj.voidShipment_SOAP()
                         ElseIf carrierName.StartsWith("UPS") Then
-                            Dim wmsobj1 As New WMS_UPS
+                            Dim wmsobj1 As New UPS_Process
                             wmsobj1.d = dbtable.Tables(0).Rows(k)
                             wmsobj1.service = accntDS.Tables(0).Rows(0)("SERVICE_LEVEL_CODE").ToString()
                             wmsobj1.plant = plantadd

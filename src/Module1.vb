@@ -19,8 +19,14 @@ Module Module1
         Catch ex As Exception
 
         End Try
+        notify = New NotifyIcon()
+        notify.Icon = SystemIcons.Application
+        contextmenu.MenuItems.Add("Exit", AddressOf Menu_OnExit)
+        notify.ContextMenu = contextmenu
+        notify.Visible = True
 
         While (True)
+            Application.DoEvents()
             ' One document serves the whole pass, and each Load replaces its content.
             Dim doc As New XmlDocument
             Dim files() As FileInfo

@@ -35,6 +35,7 @@ Public Class UPS_Process
     Public service As String = ""
     Public SHIPDATE As String = ""
     Public SHIPTIME As String = ""
+    Public TrackingNo As String = ""
     Private strTrackNums As String = String.Empty
     ''' <summary>
     ''' This one SaveShipment instance lives as long as the UPS_Process. Assignments skipped below
@@ -520,31 +521,7 @@ Public Class UPS_Process
 
                         End Try
                     Else
-                        ' XmlNodeList returns Nothing for an index past the end. A success
-                        ' response with no MasterTracking element therefore throws a
-                        ' NullReferenceException. That exception escapes the WebException handler,
-                        ' so neither the batch update nor the save runs.
-                        MasterTracking = resDoc.GetElementsByTagName("MasterTracking")(0).InnerText
-
-                        ' strTrackNums is a class field and is never cleared here. Each successful
-                        ' call appends to the numbers already held, so two calls on one instance
-                        ' that return A and then B leave "A,B" for the second save.
-                        For ti As Integer = 0 To resDoc.GetElementsByTagName("TrackingNumber").Count - 1
-                            If strTrackNums.Length = 0 Then
-                                strTrackNums = resDoc.GetElementsByTagName("TrackingNumber")(ti).InnerText
-                            Else
-                                strTrackNums = strTrackNums + "," + resDoc.GetElementsByTagName("TrackingNumber")(ti).InnerText
-                            End If
-                        Next
-                        Try
-                            ' A missing TotalFreight throws here and is swallowed, leaving
-                            ' TotalFreight as "". "12.50USD" becomes "12.50". Any spaces around
-                            ' the currency code are kept.
-                            TotalFreight = resDoc.GetElementsByTagName("TotalFreight")(0).InnerText
-                            TotalFreight = TotalFreight.Replace("USD", "")
-                        Catch ex As Exception
-
-                        End Try
+                        MasterTracking = ReadShipment(resDoc, TotalFreight)
 
                         Console.WriteLine("Came for Update query at ID " + d("ID").ToString() + " and delivery number " + d("REQUESTNO").ToString())
                         If IsSupplier.ToUpper = "TRUE" Then
@@ -573,12 +550,158 @@ Public Class UPS_Process
 
                         Catch ex As Exception
                             ' A failed status update is only logged. The SaveShipment fill and
-                            ' SaveData below still run, so the detail save can succeed while the
+                            ' Save below still run, so the detail save can succeed while the
                             ' batch row stays unshipped.
                             Console.WriteLine("Error in update shipped status" + ex.Message.ToString())
 
                         End Try
 
+                        SaveShipmentData(resDoc, MasterTracking, TotalFreight, "UPS")
+
+
+
+                    End If
+
+                End If
+            Catch ex As WebException
+                ' CInt(ex.Status) logs the WebExceptionStatus as its numeric value.
+                Console.WriteLine("Web exception occured for " & d("ID").ToString() & " and delivery number " & d("REQUESTNO").ToString() & " Exception is " & ex.Message.ToString() & " Code is " & CInt(ex.Status))
+            End Try
+
+        Catch ex As Exception
+
+        End Try
+        ' This counts every call, including ones that failed or were swallowed above.
+        responsecount = responsecount + 1
+    End Sub
+
+    ''' <summary>
+    ''' Voids the shipment TrackingNo through the shipping engine at shippingurl and records the
+    ''' outcome on the batch row. Every failure is caught and logged.
+    ''' </summary>
+    Public Sub voidShipment_SOAP()
+        Try
+            RecordVoid(PostRequest(VoidRequest(), "XCARRIER_VOID_" + XmlText(d("ID")) + ".xml"))
+        Catch ex As Exception
+            Console.WriteLine("exception in void of " + TrackingNo + " " + ex.Message.ToString())
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' UPS's VoidShipmentRequest for TrackingNo, with the account's void URL and credentials.
+    ''' </summary>
+    Protected Overridable Function VoidRequest() As String
+        Dim strRequest As String = "<soapenv:Envelope xmlns:soapenv=""http://schemas.xmlsoap.org/soap/envelope/"" xmlns:v1=""http://www.ups.com/XMLSchema/XOLTWS/UPSS/v1.0"" xmlns:v11=""http://www.ups.com/XMLSchema/XOLTWS/Void/v1.1"" xmlns:v12=""http://www.ups.com/XMLSchema/XOLTWS/Common/v1.0"">"
+        strRequest += "<PWC><OriginalResponseRequired>1</OriginalResponseRequired><URL>" + XmlText(account.UPSURL) + "</URL></PWC>"
+        strRequest += "<soapenv:Header><v1:UPSSecurity><v1:UsernameToken>"
+        strRequest += "<v1:Username>" + XmlText(account.UPSUserid) + "</v1:Username>"
+        strRequest += "<v1:Password>" + XmlText(account.UPSPassword) + "</v1:Password>"
+        strRequest += "</v1:UsernameToken><v1:ServiceAccessToken><v1:AccessLicenseNumber>YOUR_UPS_ACCESS_LICENSE_NUMBER</v1:AccessLicenseNumber></v1:ServiceAccessToken></v1:UPSSecurity></soapenv:Header>"
+        strRequest += "<soapenv:Body><v11:VoidShipmentRequest><v12:Request><v12:RequestOption>1</v12:RequestOption></v12:Request>"
+        strRequest += "<v11:VoidShipment><v11:ShipmentIdentificationNumber>" + XmlText(TrackingNo) + "</v11:ShipmentIdentificationNumber></v11:VoidShipment>"
+        strRequest += "</v11:VoidShipmentRequest></soapenv:Body></soapenv:Envelope>"
+        Return strRequest
+    End Function
+
+    ''' <summary>
+    ''' Wraps a carrier request in the processRequest envelope, posts it to the shipping engine at
+    ''' shippingurl and returns the reply. A failed post throws to the caller.
+    ''' </summary>
+    Protected Function PostRequest(ByVal carrierRequest As String, ByVal tname As String) As XmlDocument
+        Dim strRequest As String = "<soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body><processRequest xmlns=""processRequest"">"
+        strRequest += "<strContents1>" + carrierRequest + "</strContents1>"
+        strRequest += "<tname>" + tname + "</tname>"
+        strRequest += "</processRequest></soap:Body></soap:Envelope>"
+        Dim request As HttpWebRequest = WebRequest.Create(shippingurl)
+        request.Method = "POST"
+        request.ContentType = "text/xml"
+        Dim DataToPost As Byte() = System.Text.Encoding.Default.GetBytes(strRequest)
+        Using requestStream As Stream = request.GetRequestStream()
+            requestStream.Write(DataToPost, 0, DataToPost.Length)
+        End Using
+        Dim resDoc As New XmlDocument
+        Using response As WebResponse = request.GetResponse()
+            resDoc.Load(response.GetResponseStream())
+        End Using
+        Return resDoc
+    End Function
+
+    ''' <summary>
+    ''' Records a void reply on the row: the first Error element's text in ERROR_DESC, or else
+    ''' status Cancelled with ERROR_DESC cleared.
+    ''' </summary>
+    Protected Sub RecordVoid(ByVal resDoc As XmlDocument)
+        If resDoc.GetElementsByTagName("Error").Count > 0 Then
+            Console.WriteLine("Void failed for " + TrackingNo + " message -" + resDoc.GetElementsByTagName("Error")(0).InnerText)
+            UpdateShipmentRow("ERROR_DESC=@p0", resDoc.GetElementsByTagName("Error")(0).InnerText)
+        Else
+            Console.WriteLine("Voided " + TrackingNo)
+            UpdateShipmentRow("ERROR_DESC='', status='Cancelled'")
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Sets the given columns on this row d of the batch shipments table, the supplier one when
+    ''' IsSupplier is "TRUE", matched by batchno and ID. The values go in as @p0, @p1 and so on.
+    ''' </summary>
+    Protected Sub UpdateShipmentRow(ByVal columns As String, ByVal ParamArray values() As Object)
+        Dim sqlstr As String
+        If IsSupplier.ToUpper = "TRUE" Then
+            sqlstr = "update XCARRIER_SUPPLIER_BATCH_SHIPMENTS set " + columns + " where batchno=@batchno and ID = @id"
+        Else
+            sqlstr = "update XCARRIER_BATCH_SHIPMENTS set " + columns + " where batchno=@batchno and ID = @id"
+        End If
+        Using cn As New SqlClient.SqlConnection(connectionstring)
+            cn.Open()
+            Dim cmd As New SqlClient.SqlCommand(sqlstr, cn)
+            For i As Integer = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            cmd.Parameters.AddWithValue("@batchno", d("batchno").ToString())
+            cmd.Parameters.AddWithValue("@id", d("ID"))
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Reads a ship reply: returns MasterTracking, adds every TrackingNumber to strTrackNums and
+    ''' sets TotalFreight. processUPSRequest and WMS_FEDEX.processShipment_SOAP both use it.
+    ''' </summary>
+    Protected Function ReadShipment(ByVal resDoc As XmlDocument, ByRef TotalFreight As String) As String
+        Dim MasterTracking As String
+                        ' XmlNodeList returns Nothing for an index past the end. A success
+                        ' response with no MasterTracking element therefore throws a
+                        ' NullReferenceException. That exception escapes the WebException handler,
+                        ' so neither the batch update nor the save runs.
+                        MasterTracking = resDoc.GetElementsByTagName("MasterTracking")(0).InnerText
+
+                        ' strTrackNums is a class field and is never cleared here. Each successful
+                        ' call appends to the numbers already held, so two calls on one instance
+                        ' that return A and then B leave "A,B" for the second save.
+                        For ti As Integer = 0 To resDoc.GetElementsByTagName("TrackingNumber").Count - 1
+                            If strTrackNums.Length = 0 Then
+                                strTrackNums = resDoc.GetElementsByTagName("TrackingNumber")(ti).InnerText
+                            Else
+                                strTrackNums = strTrackNums + "," + resDoc.GetElementsByTagName("TrackingNumber")(ti).InnerText
+                            End If
+                        Next
+                        Try
+                            ' A missing TotalFreight throws here and is swallowed, leaving
+                            ' TotalFreight as "". "12.50USD" becomes "12.50". Any spaces around
+                            ' the currency code are kept.
+                            TotalFreight = resDoc.GetElementsByTagName("TotalFreight")(0).InnerText
+                            TotalFreight = TotalFreight.Replace("USD", "")
+                        Catch ex As Exception
+
+                        End Try
+        Return MasterTracking
+    End Function
+
+    ''' <summary>
+    ''' Fills SaveShipment from the row d and a successful ship reply, and saves the shipment.
+    ''' processUPSRequest and WMS_FEDEX.processShipment_SOAP both use it.
+    ''' </summary>
+    Protected Sub SaveShipmentData(ByVal resDoc As XmlDocument, ByVal MasterTracking As String, ByVal TotalFreight As String, ByVal carrier As String)
                         'save to SaveShipment
                         objSaveShipment.BatchAutoID = CInt(d("ID"))
 
@@ -592,11 +715,11 @@ Public Class UPS_Process
                             objSaveShipment.CREATED_ON = d("SHIPDATE")
                         End If
 
-                        objSaveShipment.CARRIER_DESCRIPTION = "UPS"
+                        objSaveShipment.CARRIER_DESCRIPTION = carrier
                         ' Only for requests starting with "PW" are characters 3 and 4 taken as the
                         ' order type, e.g. "PWSO1234" gives "SO". A value like "PW" or "PWX" is
                         ' too short, so Substring throws before the guarded block at 528 and
-                        ' SaveData is skipped.
+                        ' Save is skipped.
                         If d("REQUESTNO").ToString().StartsWith("PW") Then
                             objSaveShipment.ORDER_TYPE = d("REQUESTNO").ToString().Substring(2, 2)
                         Else
@@ -610,7 +733,7 @@ Public Class UPS_Process
                         Console.WriteLine("Before save objects fills")
 
                         ' Any missing column or failed cast in this block aborts the fill and
-                        ' skips SaveData. The failure is only logged.
+                        ' skips Save. The failure is only logged.
                         Try
                             objSaveShipment.SERVICE_LEVEL_NAME = service
                             objSaveShipment.THIRDPARTY_ACCOUNTNUM = ""
@@ -776,7 +899,7 @@ Public Class UPS_Process
                             End If
 
                             ' Unlike the XML at 332, this cast does not tolerate DBNull. A null
-                            ' WEIGHT throws, is caught at 760, and skips SaveData.
+                            ' WEIGHT throws, is caught at 760, and skips Save.
                             objSaveShipment.TOTAL_WEIGHT = CType(d("WEIGHT"), String)
 
                             objSaveShipment.SUPPLIER_ID = ""
@@ -852,31 +975,16 @@ Public Class UPS_Process
                             objSaveShipment.XMLForDcos = resDoc
                             Console.WriteLine("Before save call")
 
-                            ' SaveData failures are logged at 761 and do not affect the batch row
+                            ' Save failures are logged at 761 and do not affect the batch row
                             ' already updated above.
-                            objSaveShipment.SaveData()
+                            objSaveShipment.Save()
                         Catch ex As Exception
                             Console.WriteLine("exception in Save objects" + ex.Message.ToString())
                         End Try
-
-
-
-                    End If
-
-                End If
-            Catch ex As WebException
-                ' CInt(ex.Status) logs the WebExceptionStatus as its numeric value.
-                Console.WriteLine("Web exception occured for " & d("ID").ToString() & " and delivery number " & d("REQUESTNO").ToString() & " Exception is " & ex.Message.ToString() & " Code is " & CInt(ex.Status))
-            End Try
-
-        Catch ex As Exception
-
-        End Try
-        ' This counts every call, including ones that failed or were swallowed above.
-        responsecount = responsecount + 1
     End Sub
 
-    Private Shared Function XmlText(value As Object) As String
+
+    Protected Shared Function XmlText(value As Object) As String
         ' In VB concatenation, Nothing and DBNull both become "", so empty columns produce empty
         ' elements instead of an exception. Escape then replaces <, >, &, " and ' with entities so
         ' row text cannot break the markup.
