@@ -34,7 +34,7 @@ Public Class Batch
             SHIPDATE = xml.GetElementsByTagName("SHIPDATE")(0).InnerText
             SHIPTIME = xml.GetElementsByTagName("SHIPTIME")(0).InnerText
         Catch ex As Exception
-            Console.WriteLine("exception in getting batch,plantid,shipping url", ex.Message.ToString)
+            Console.WriteLine("exception in getting batch,plantid,shipping url " & ex.Message.ToString)
         End Try
 
         Try
@@ -353,7 +353,7 @@ Public Class Batch
             End If
 
         Catch ex As Exception
-
+            Console.WriteLine("Error in batch " & Currentbatchid & " - " & ex.Message.ToString)
         End Try
 
     End Sub

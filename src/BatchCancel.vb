@@ -15,7 +15,7 @@ Public Class BatchCancel
     Private objSaveShipment As New SaveShipment
     ''' <summary>
     ''' Loads the supplier's UPS credentials, fetches the shipped rows for the batch, and voids each
-    ''' FedEx or UPS shipment. All errors after the settings are read are swallowed.
+    ''' FedEx or UPS shipment. Errors after the settings are read are printed, not thrown.
     ''' </summary>
     Public Sub statBatchCancel()
         Dim strconnstring As String = connectionstring
@@ -31,7 +31,7 @@ Public Class BatchCancel
         Dim SUPPLIERPLANTID As String
 
         ' These reads sit outside the Try, so a missing element throws to the caller instead of
-        ' being swallowed like the errors below. Only BATCHID is trimmed here.
+        ' being caught and printed like the errors below. Only BATCHID is trimmed here.
         BATCHID = xml.GetElementsByTagName("BATCHID")(0).InnerText().Trim()
         PLANTID = xml.GetElementsByTagName("PLANTID")(0).InnerText()
         shippingurl = xml.GetElementsByTagName("SHIPPINGENGINE_URL")(0).InnerText()
@@ -206,7 +206,7 @@ Public Class BatchCancel
                 Next
             End If
         Catch ex As Exception
-
+            Console.WriteLine("Error in cancel of batch " & BATCHID & " - " & ex.Message.ToString())
         End Try
 
     End Sub

@@ -17,7 +17,7 @@ Module Module1
             str = System.Configuration.ConfigurationManager.ConnectionStrings("xCarrierConnectionString").ConnectionString
 
         Catch ex As Exception
-
+            Console.WriteLine("Error in reading connection string" + ex.Message.ToString())
         End Try
         notify = New NotifyIcon()
         notify.Icon = SystemIcons.Application
@@ -39,40 +39,46 @@ Module Module1
                 files = dir.GetFiles("*.xml")
 
                 For Each xmlFile As FileInfo In files
-                    ' Rounds to even: 1536 bytes (1.5) shows as 2, and 2560 bytes (2.5) also shows
-                    ' as 2.
-                    filesize = Math.Round((xmlFile.Length / 1024)).ToString()
-                    Console.WriteLine("File Name: {0}", xmlFile.Name)
-                    Console.WriteLine("File Full Name: {0}", xmlFile.FullName)
-                    Console.WriteLine("File Size (KB): {0}", filesize)
-                    Console.WriteLine("File Extension: {0}", xmlFile.Extension)
-                    Console.WriteLine("Last Accessed: {0}", xmlFile.LastAccessTime)
-                    Console.WriteLine("Read Only: {0}", False.ToString())
-                    doc.Load(xmlFile.FullName)
-                    ' Only the first OPERATION and BATCHID elements are read. If either is
-                    ' missing, this throws and ends the pass.
-                    Dim Operation As String = doc.GetElementsByTagName("OPERATION").Item(0).InnerText
-                    Dim batchid As String = doc.GetElementsByTagName("BATCHID").Item(0).InnerText
-                    ' Case is ignored. Any other OPERATION leaves the file in INBOX, and it is
-                    ' reloaded on every pass.
-                    If (Operation.ToUpper() = "SHIP") Then
-                        Dim bc As New Batch
-                        bc.connectionstring = str
-                        bc.xml = doc
-                        Console.WriteLine("Entered in Ship method for " + batchid)
-                        bc.statBatch()
-                        ' The file moves only after the handler returns, so a request whose
-                        ' handler throws stays in INBOX for the next pass.
-                        File.Move(xmlFile.FullName, backup.ToString() + "\" + xmlFile.Name)
-                    ElseIf (Operation.ToUpper() = "CANCEL") Then
-                        Dim bco As New BatchCancel
-                        bco.connectionstring = str
-                        bco.xml = doc
-                        Console.WriteLine("Entered in Cancel method")
-                        bco.statBatchCancel()
-                        File.Move(xmlFile.FullName, backup.ToString() + "\" + xmlFile.Name)
-                    End If
-
+                    Try
+                        ' Rounds to even: 1536 bytes (1.5) shows as 2, and 2560 bytes (2.5) also shows
+                        ' as 2.
+                        filesize = Math.Round((xmlFile.Length / 1024)).ToString()
+                        Console.WriteLine("File Name: {0}", xmlFile.Name)
+                        Console.WriteLine("File Full Name: {0}", xmlFile.FullName)
+                        Console.WriteLine("File Size (KB): {0}", filesize)
+                        Console.WriteLine("File Extension: {0}", xmlFile.Extension)
+                        Console.WriteLine("Last Accessed: {0}", xmlFile.LastAccessTime)
+                        Console.WriteLine("Read Only: {0}", xmlFile.IsReadOnly.ToString())
+                        doc.Load(xmlFile.FullName)
+                        ' Only the first OPERATION and BATCHID elements are read. If either is
+                        ' missing, this throws, and the pass goes on with the next file.
+                        Dim Operation As String = doc.GetElementsByTagName("OPERATION").Item(0).InnerText
+                        Dim batchid As String = doc.GetElementsByTagName("BATCHID").Item(0).InnerText
+                        ' Case is ignored. Any other OPERATION leaves the file in INBOX, and it is
+                        ' reloaded on every pass.
+                        If (Operation.ToUpper() = "SHIP") Then
+                            Dim bc As New Batch
+                            bc.connectionstring = str
+                            bc.xml = doc
+                            Console.WriteLine("Entered in Ship method for " + batchid)
+                            bc.statBatch()
+                            ' The file moves only after the handler returns, so a request whose
+                            ' handler throws stays in INBOX for the next pass. It replaces a backup of
+                            ' the same name.
+                            File.Delete(backup.ToString() + "\" + xmlFile.Name)
+                            File.Move(xmlFile.FullName, backup.ToString() + "\" + xmlFile.Name)
+                        ElseIf (Operation.ToUpper() = "CANCEL") Then
+                            Dim bco As New BatchCancel
+                            bco.connectionstring = str
+                            bco.xml = doc
+                            Console.WriteLine("Entered in Cancel method")
+                            bco.statBatchCancel()
+                            File.Delete(backup.ToString() + "\" + xmlFile.Name)
+                            File.Move(xmlFile.FullName, backup.ToString() + "\" + xmlFile.Name)
+                        End If
+                    Catch ex As Exception
+                        Console.WriteLine("Error in reading xml" + ex.Message.ToString())
+                    End Try
                 Next
             Catch ex As Exception
                 Console.WriteLine("Error in reading xml" + ex.Message.ToString())

@@ -125,7 +125,8 @@ Public Class SaveShipment
     ''' <summary>
     ''' Save inserts packages and items, then the shipment, and then uses the returned shipping
     ''' number to link the batch row, packages, ship request and documents. Most steps log and
-    ''' continue on failure, but the shipment insert stops everything after it.
+    ''' continue on failure, but a failed shipment insert stops everything after it, is logged
+    ''' and is thrown to the caller.
     ''' </summary>
     Sub Save()
         Console.WriteLine("Conection string in Save method")
@@ -161,8 +162,8 @@ Public Class SaveShipment
                     cmd.Parameters.AddWithValue("@PLANT_ID", PLANT_ID)
                     ' Convert.ToDecimal throws on an empty TOTAL_WEIGHT here, because the
                     ' empty-to-zero default is applied only after this loop. That exception is
-                    ' caught below, and that package is not created. For TOTAL_WEIGHT "4.5" the
-                    ' package is inserted at 5.5.
+                    ' caught below, and that package and its items are not created. For
+                    ' TOTAL_WEIGHT "4.5" the package is inserted at 5.5.
                     cmd.Parameters.AddWithValue("@PACKAGE_WEIGHT", Convert.ToDecimal(TOTAL_WEIGHT) + 1)
                     cmd.Parameters.AddWithValue("@TOTAL_QUANTITY", 1)
                     cmd.Parameters.AddWithValue("@LOGIN_ID", LOGIN_ID)
@@ -189,7 +190,7 @@ Public Class SaveShipment
                 End Using
             Catch ex As Exception
                 WriteLOG("Exception in saving Package details" & ex.Message.ToString())
-
+                Continue For
             End Try
             Try
 
@@ -204,8 +205,7 @@ Public Class SaveShipment
                     cmd.Parameters.AddWithValue("@OPERATION", "INSERTPACKINGITEMS")
                     cmd.Parameters.AddWithValue("@PLANT_ID", PLANT_ID)
                     ' This depends on HandlingUnit being set by the package insert above, so the
-                    ' two steps must keep this order. HandlingUnit is a class field, so if that
-                    ' insert failed, this uses whatever value the field last held.
+                    ' two steps must keep this order. If that insert failed, this step is skipped.
                     cmd.Parameters.AddWithValue("@HANDLING_UNIT", HandlingUnit)
                     cmd.Parameters.AddWithValue("@ITEMNUM", strItemNumber)
                     cmd.Parameters.AddWithValue("@ITEM_DESCRIPTION", DESCRIPTION)
@@ -267,8 +267,8 @@ Public Class SaveShipment
                 cmd.Parameters.AddWithValue("@THIRDPARTY_COUNTRYCODE", THIRDPARTY_COUNTRYCODE)
                 cmd.Parameters.AddWithValue("@PO", PO)
                 cmd.Parameters.AddWithValue("@INVOICE", INVOICE)
-                cmd.Parameters.AddWithValue("@REFERENCE", REFERENCE1)
-                cmd.Parameters.AddWithValue("@REFERENCE1", REFERENCE)
+                cmd.Parameters.AddWithValue("@REFERENCE", REFERENCE)
+                cmd.Parameters.AddWithValue("@REFERENCE1", REFERENCE1)
                 cmd.Parameters.AddWithValue("@REFERENCE2", REFERENCE2)
                 cmd.Parameters.AddWithValue("@CUSTOMEVALUE", CUSTOMEVALUE)
                 cmd.Parameters.AddWithValue("@NOTES", NOTES)
@@ -402,7 +402,7 @@ Public Class SaveShipment
 
                 ' Replace removes every "USD" in the string, not only the prefix. For example,
                 ' "USD12.50" becomes "12.50". Any other currency text makes Convert.ToDecimal
-                ' throw, which ends Save through the silent outer catch, so no shipment is saved.
+                ' throw, which ends Save through the outer catch, so no shipment is saved.
                 If PUBLISHED_FREIGHT.StartsWith("USD") Then
                     PUBLISHED_FREIGHT = PUBLISHED_FREIGHT.Replace("USD", "")
                 End If
@@ -423,7 +423,7 @@ Public Class SaveShipment
                 cmd.Connection = cn
                 cmd.ExecuteNonQuery()
                 ' CInt throws on DBNull if the procedure does not set the output. That also lands
-                ' in the silent outer catch, and none of the follow-up steps run.
+                ' in the outer catch, and none of the follow-up steps run.
                 ECSShippingNo = CInt(SHIPPINGNUM_IDENTITY_Output.Value)
 
                 cn.Close()
@@ -575,7 +575,8 @@ Public Class SaveShipment
             End If
 
         Catch ex As Exception
-
+            WriteLOG("Exception in saving shipment " & DELIVERY_NUM & " " & ex.Message.ToString())
+            Throw
         End Try
     End Sub
 

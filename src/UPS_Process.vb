@@ -38,8 +38,8 @@ Public Class UPS_Process
     Public TrackingNo As String = ""
     Private strTrackNums As String = String.Empty
     ''' <summary>
-    ''' This one SaveShipment instance lives as long as the UPS_Process. Assignments skipped below
-    ''' for DBNull columns leave whatever value the object already holds.
+    ''' SaveShipmentData starts a new SaveShipment for each save, so assignments skipped for DBNull
+    ''' columns leave the empty default, not an earlier row's value.
     ''' </summary>
     Dim objSaveShipment As New SaveShipment
 
@@ -116,7 +116,7 @@ Public Class UPS_Process
             strRequest += "<PWC>"
             strRequest += "<OriginalResponseRequired>1</OriginalResponseRequired>"
             strRequest += "<PrinterID></PrinterID>"
-            strRequest += "<URL>" + Convert.ToString(account.UPSURL) + "</URL>"
+            strRequest += "<URL>" + XmlText(account.UPSURL) + "</URL>"
             strRequest += "<ProxyAddress></ProxyAddress>"
             strRequest += "<PortNo></PortNo>"
             strRequest += "<NetWorkID></NetWorkID>"
@@ -145,7 +145,7 @@ Public Class UPS_Process
             End If
             strRequest += "<LOCATIONID></LOCATIONID>"
             strRequest += "<FORMID>REGULAR</FORMID>"
-            strRequest += "<SHIPFROMCOMPANY>" + plant.company + " Inc</SHIPFROMCOMPANY>"
+            strRequest += "<SHIPFROMCOMPANY>" + XmlText(plant.company) + " Inc</SHIPFROMCOMPANY>"
             strRequest &= "<SHIPFROMCONTACT>" & XmlText(d("SHIPFROMCONTACT")) & "</SHIPFROMCONTACT>"
             strRequest &= "<SHIPFROMADDRESS1>" & XmlText(d("SHIPFROMADDRESSLINE1")) & "</SHIPFROMADDRESS1>"
             strRequest &= "<SHIPFROMADDRESS2>" & XmlText(d("SHIPFROMADDRESSLINE2")) & "</SHIPFROMADDRESS2>"
@@ -167,7 +167,7 @@ Public Class UPS_Process
             strRequest &= "<SHIPTOPHONE>" & XmlText(d("SHIPTOPHONE")) & "</SHIPTOPHONE>"
             strRequest += "<Logo1>xCarrier.jpg</Logo1>"
             strRequest += "<Logo2></Logo2>"
-            strRequest += "<BILLTOCOMPANY>" + plant.company + "</BILLTOCOMPANY>"
+            strRequest += "<BILLTOCOMPANY>" + XmlText(plant.company) + "</BILLTOCOMPANY>"
             ' Bill-to repeats the ship-from contact and address fields of the row.
             strRequest &= "<BILLTOCONTACT>" & XmlText(d("SHIPFROMCONTACT")) & "</BILLTOCONTACT>"
             strRequest &= "<BILLTOADDRESS1>" & XmlText(d("SHIPFROMADDRESSLINE1")) & "</BILLTOADDRESS1>"
@@ -218,7 +218,7 @@ Public Class UPS_Process
                 If nestedds.Tables(0).Rows.Count > 0 Then
                     For p As Integer = 0 To Convert.ToInt32(nestedds.Tables(0).Rows.Count) - 1
                         strRequest += "<ITEMS>"
-                        strRequest += "<SNO>1</SNO>"
+                        strRequest &= "<SNO>" & (p + 1) & "</SNO>"
                         strRequest &= "<PRODUCTNO>" & XmlText(nestedds.Tables(0).Rows(p)("MATERIALID")) & "</PRODUCTNO>"
                         strRequest &= "<DESCRIPTION>" & XmlText(nestedds.Tables(0).Rows(p)("DESCRIPTION")) & "</DESCRIPTION>"
                         strRequest &= "<QUANTITY>" & XmlText(nestedds.Tables(0).Rows(p)("QTY")) & "</QUANTITY>"
@@ -241,8 +241,8 @@ Public Class UPS_Process
             strRequest += "<soapenv:Header>"
             strRequest += "<v1:UPSSecurity>"
             strRequest += "<v1:UsernameToken>"
-            strRequest += "<v1:Username>" + account.UPSUserid + "</v1:Username>"
-            strRequest += "<v1:Password>" + account.UPSPassword + "</v1:Password>"
+            strRequest += "<v1:Username>" + XmlText(account.UPSUserid) + "</v1:Username>"
+            strRequest += "<v1:Password>" + XmlText(account.UPSPassword) + "</v1:Password>"
             strRequest += "</v1:UsernameToken>"
             strRequest += "<v1:ServiceAccessToken>"
             strRequest += "<v1:AccessLicenseNumber>YOUR_UPS_ACCESS_LICENSE_NUMBER</v1:AccessLicenseNumber>"
@@ -426,11 +426,9 @@ Public Class UPS_Process
                 ' OK check at 402, so nothing is recorded for the row.
                 request.AllowAutoRedirect = False
                 request.Method = "POST"
-                request.ContentType = "text/xml"
+                request.ContentType = "text/xml; charset=utf-8"
                 Dim requestStream As System.IO.Stream = request.GetRequestStream()
-                ' Encoding.Default is the machine's ANSI code page, and no charset is named in
-                ' ContentType.
-                Dim DataToPost As Byte() = System.Text.Encoding.Default.GetBytes(strRequest)
+                Dim DataToPost As Byte() = System.Text.Encoding.UTF8.GetBytes(strRequest)
                 requestStream.Write(DataToPost, 0, DataToPost.Length)
                 requestStream.Close()
                 Try
@@ -465,9 +463,9 @@ Public Class UPS_Process
                         ' mode means repeated REF1/xcount pairs accumulate in one file. Write
                         ' failures are ignored.
                         Using swtemp As New StreamWriter("c:\Shipping\xml\response_" & d("REF1") & "_" & xcount & ".xml", True)
-                            ' The password was inserted verbatim at 218, so this literal Replace
-                            ' finds and masks it before the text reaches disk.
-                            swtemp.WriteLine(strRequest.Replace("<v1:Password>" + account.UPSPassword + "</v1:Password>", "<v1:Password>****</v1:Password>"))
+                            ' The password was inserted escaped at 245, so this Replace escapes it
+                            ' the same way to find and mask it before the text reaches disk.
+                            swtemp.WriteLine(strRequest.Replace("<v1:Password>" + XmlText(account.UPSPassword) + "</v1:Password>", "<v1:Password>****</v1:Password>"))
                         End Using
                     Catch ex As Exception
 
@@ -614,8 +612,8 @@ Public Class UPS_Process
         strRequest += "</processRequest></soap:Body></soap:Envelope>"
         Dim request As HttpWebRequest = WebRequest.Create(shippingurl)
         request.Method = "POST"
-        request.ContentType = "text/xml"
-        Dim DataToPost As Byte() = System.Text.Encoding.Default.GetBytes(strRequest)
+        request.ContentType = "text/xml; charset=utf-8"
+        Dim DataToPost As Byte() = System.Text.Encoding.UTF8.GetBytes(strRequest)
         Using requestStream As Stream = request.GetRequestStream()
             requestStream.Write(DataToPost, 0, DataToPost.Length)
         End Using
@@ -675,9 +673,9 @@ Public Class UPS_Process
                         ' so neither the batch update nor the save runs.
                         MasterTracking = resDoc.GetElementsByTagName("MasterTracking")(0).InnerText
 
-                        ' strTrackNums is a class field and is never cleared here. Each successful
-                        ' call appends to the numbers already held, so two calls on one instance
-                        ' that return A and then B leave "A,B" for the second save.
+                        ' strTrackNums is a class field, cleared here so that it holds only this
+                        ' reply's numbers.
+                        strTrackNums = String.Empty
                         For ti As Integer = 0 To resDoc.GetElementsByTagName("TrackingNumber").Count - 1
                             If strTrackNums.Length = 0 Then
                                 strTrackNums = resDoc.GetElementsByTagName("TrackingNumber")(ti).InnerText
@@ -703,9 +701,10 @@ Public Class UPS_Process
     ''' </summary>
     Protected Sub SaveShipmentData(ByVal resDoc As XmlDocument, ByVal MasterTracking As String, ByVal TotalFreight As String, ByVal carrier As String)
                         'save to SaveShipment
+                        objSaveShipment = New SaveShipment
                         objSaveShipment.BatchAutoID = CInt(d("ID"))
 
-                        ' When REQUESTNO is DBNull, DELIVERY_NUM keeps its prior value. ToString
+                        ' When REQUESTNO is DBNull, DELIVERY_NUM keeps its empty default. ToString
                         ' at 516 then yields "".
                         If Not IsDBNull(d("REQUESTNO")) Then
                             objSaveShipment.DELIVERY_NUM = d("REQUESTNO")

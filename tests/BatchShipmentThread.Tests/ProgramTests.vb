@@ -7,16 +7,19 @@ Imports System.Text
 ''' </summary>
 Public Class ProgramTests
     Private Const Inbox As String = "c:\Shipping\ECS\SupplierBatchShipRequest\INBOX"
+    Private Const Backup As String = "c:\Shipping\ECS\SupplierBatchShipRequest\BACKUP\"
     Private ReadOnly output As New StringBuilder()
 
     <Fact>
     Public Sub StartPrintsEachFileAndGoesOnPastARequestWithoutOperation()
         Dim run As String = NewRunFolder()
         File.WriteAllText(Path.Combine(run, Inbox, "nooperation.xml"), "<BATCHREQUEST><BATCHID>B1</BATCHID></BATCHREQUEST>")
+        File.WriteAllText(Path.Combine(run, Inbox, "unknown.xml"), "<BATCHREQUEST><OPERATION>SHIP</OPERATION><BATCHID>B0</BATCHID></BATCHREQUEST>")
         Using program As Process = Launch(run)
-            Scenario.WaitFor(Function() Count("Error in reading xml") >= 2)
+            Scenario.WaitFor(Function() Count("Error in reading xml") >= 2 AndAlso File.Exists(Path.Combine(run, Backup & "unknown.xml")))
             Assert.Contains("File Name: nooperation.xml", Text())
             Assert.Contains("File Extension: .xml", Text())
+            Assert.Contains("Error in batch B0 - ", Text())
             Assert.False(program.HasExited)
             program.Kill()
         End Using
@@ -39,14 +42,16 @@ Public Class ProgramTests
         Dim batch As New Scenario(False)
         Dim id As Integer = batch.AddRow("UPS", "UPS Ground")
         Dim run As String = NewRunFolder()
+        File.WriteAllText(Path.Combine(run, Backup & "ship.xml"), "<BATCHREQUEST/>")
+        File.WriteAllText(Path.Combine(run, Inbox, "nooperation.xml"), "<BATCHREQUEST/>")
         batch.Request("SHIP").Save(Path.Combine(run, Inbox, "ship.xml"))
         Using program As Process = Launch(run)
-            Scenario.WaitFor(Function() File.Exists(Path.Combine(run, "c:\Shipping\ECS\SupplierBatchShipRequest\BACKUP\ship.xml")))
+            Scenario.WaitFor(Function() Not File.Exists(Path.Combine(run, Inbox, "ship.xml")))
             batch.WaitForOutcome(id)
+            batch.AssertShipped(id, "UPS")
             program.Kill()
         End Using
-        Assert.False(File.Exists(Path.Combine(run, Inbox, "ship.xml")))
-        batch.AssertShipped(id, "UPS")
+        Assert.Contains("<BATCHID>" & batch.BatchId & "</BATCHID>", File.ReadAllText(Path.Combine(run, Backup & "ship.xml")))
     End Sub
 
     <Fact>

@@ -119,9 +119,11 @@ Public Class Scenario
     ''' <summary>
     ''' The row is Shipped with the carrier's tracking number and freight, and the shipment, its
     ''' packages (one per unit, each with its own tracking number), packing items, label document
-    ''' with one URL per package, and the Shipped ship request are all stored.
+    ''' with one URL per package, and the Shipped ship request are all stored. It first waits for the
+    ''' last of these, the URLs, since the row is Shipped before the rest is stored.
     ''' </summary>
     Public Sub AssertShipped(ByVal id As Integer, ByVal carrier As String)
+        WaitFor(Function() Query("select * from " & Prefix & "SHIPMENT_DOCUMENT_URLS where SHIPPING_NUM = @p0", Row(id)("ECS_SHIPPINGNO")).Rows.Count = 2)
         Dim r As DataRow = Row(id)
         Assert.Equal("Shipped", r("STATUS"))
         Assert.Equal(carrier, r("CARRIER"))
@@ -130,6 +132,7 @@ Public Class Scenario
         Dim shipment As DataRow = Query("select * from " & Prefix & "SHIPMENTS where SHIPPING_NUM = @p0", r("ECS_SHIPPINGNO")).Rows(0)
         Assert.Equal(r("Tracking_No"), shipment("TRACKING_NUMBER"))
         Assert.Equal(carrier, shipment("CARRIER_DESCRIPTION"))
+        Assert.Equal(r("REF1"), shipment("REFERENCE1"))
         Dim packages As DataTable = Query("select * from " & Prefix & "PACKAGE_MASTER where SHIPPING_NUM = @p0", r("ECS_SHIPPINGNO"))
         Assert.Equal(2, packages.Rows.Count)
         Assert.Equal(r("Tracking_No"), packages.Rows(0)("TRACKING_NUM"))

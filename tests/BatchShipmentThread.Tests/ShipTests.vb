@@ -21,6 +21,19 @@ Public Class ShipTests
         Assert.Equal("FedEx Ground", batch.Row(id)("SERVICE"))
     End Sub
 
+    <Fact>
+    Public Sub ShipsWithMarkupCharactersInTheUpsCredentialsAndPlantCompany()
+        Dim batch As New Scenario(False)
+        Scenario.Exec("update XCARRIER_SUPPLIER_CARRIER set USER_ID = 'ship&co', PASSWORD = 'p<w>&1' where PLANT_ID = @p0", batch.SupplierPlant)
+        Scenario.Exec("update XCARRIER_LOCATION set COMPANY = 'Acme & Sons' where PLANT_ID = @p0", batch.Plant)
+        Dim id As Integer = batch.AddRow("UPS", "UPS Ground")
+        batch.Ship(id)
+        batch.AssertShipped(id, "UPS")
+        Dim copy As String = IO.File.ReadAllText("c:\Shipping\xml\response_" & batch.Row(id)("REF1").ToString() & "_.xml")
+        Assert.Contains("<v1:Password>****</v1:Password>", copy)
+        Assert.DoesNotContain("p&lt;w&gt;&amp;1", copy)
+    End Sub
+
     <Theory>
     <InlineData("UPS", "UPS Ground")>
     <InlineData("FEDEX", "FedEx Ground")>
