@@ -7,14 +7,14 @@ Module Module1
     Public updateshippingcon As SqlConnection
     Public responsecount As Integer = 0
     Public count As Integer = 0
-    Public str As String = String.Empty
+    Public xCarrierConnectionString As String = String.Empty
     Dim objSaveShipment As New SaveShipment
     Dim notify As NotifyIcon
     Dim contextmenu As New ContextMenu
 
     Sub Main(ByVal args() As String)
         Try
-            str = System.Configuration.ConfigurationManager.ConnectionStrings("xCarrierConnectionString").ConnectionString
+            xCarrierConnectionString = System.Configuration.ConfigurationManager.ConnectionStrings("xCarrierConnectionString").ConnectionString
 
         Catch ex As Exception
             Console.WriteLine("Error in reading connection string" + ex.Message.ToString())
@@ -58,7 +58,7 @@ Module Module1
                         ' reloaded on every pass.
                         If (Operation.ToUpper() = "SHIP") Then
                             Dim bc As New Batch
-                            bc.connectionstring = str
+                            bc.connectionstring = xCarrierConnectionString
                             bc.xml = doc
                             Console.WriteLine("Entered in Ship method for " + batchid)
                             bc.statBatch()
@@ -69,7 +69,7 @@ Module Module1
                             File.Move(xmlFile.FullName, backup.ToString() + "\" + xmlFile.Name)
                         ElseIf (Operation.ToUpper() = "CANCEL") Then
                             Dim bco As New BatchCancel
-                            bco.connectionstring = str
+                            bco.connectionstring = xCarrierConnectionString
                             bco.xml = doc
                             Console.WriteLine("Entered in Cancel method")
                             bco.statBatchCancel()

@@ -61,7 +61,7 @@ Public Class UPS_Process
 
             Dim nestedqrystr As String
 
-            Using sqlconn As New SqlClient.SqlConnection(str)
+            Using sqlconn As New SqlClient.SqlConnection(xCarrierConnectionString)
                 Try
                     Dim dimensionqrystring As String = "select * from XCARRIER_DIMENSION where [DIMENSION_Value]=@DIMENSION"
                     Console.WriteLine()
@@ -92,7 +92,7 @@ Public Class UPS_Process
             End Using
 
             Dim nestedds As New DataSet
-            Using nestdedconn As New SqlClient.SqlConnection(str)
+            Using nestdedconn As New SqlClient.SqlConnection(xCarrierConnectionString)
                 Try
                     nestedqrystr = "SELECT MATERIALID,DESCRIPTION,QTY,NETPRICE,INVOICEAMOUNTTAX FROM XCARRIER_SUPPLIER_BATCH_SHIPMENTS WHERE ScannedBatchID=@ScannedBatchID AND REQUESTNO=@REQUESTNO"
 
@@ -500,7 +500,7 @@ Public Class UPS_Process
                         End If
 
                         Try
-                            Using cn As New SqlClient.SqlConnection(str)
+                            Using cn As New SqlClient.SqlConnection(xCarrierConnectionString)
                                 cn.Open()
                                 Dim cmd4 As New SqlClient.SqlCommand(sqlstr, cn)
                                 ' service is a public field a caller may leave as Nothing, and a
@@ -531,7 +531,7 @@ Public Class UPS_Process
                         End If
 
                         Try
-                            Using cn As New SqlClient.SqlConnection(str)
+                            Using cn As New SqlClient.SqlConnection(xCarrierConnectionString)
                                 cn.Open()
                                 Dim cmd4 As New SqlClient.SqlCommand(sqlstr, cn)
                                 cmd4.Parameters.AddWithValue("@service", If(service, ""))

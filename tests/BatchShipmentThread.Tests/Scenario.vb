@@ -92,9 +92,9 @@ Public Class Scenario
     ''' Runs a SHIP request as Main does, then waits (bounded) until every row given has an outcome.
     ''' </summary>
     Public Sub Ship(ByVal ParamArray ids As Integer())
-        Module1.str = ConnectionString
+        Module1.xCarrierConnectionString = ConnectionString
         Dim bc As New Batch
-        bc.connectionstring = Module1.str
+        bc.connectionstring = Module1.xCarrierConnectionString
         bc.xml = Request("SHIP")
         bc.statBatch()
         WaitForOutcome(ids)
@@ -105,9 +105,9 @@ Public Class Scenario
     End Sub
 
     Public Sub Cancel()
-        Module1.str = ConnectionString
+        Module1.xCarrierConnectionString = ConnectionString
         Dim bco As New BatchCancel
-        bco.connectionstring = Module1.str
+        bco.connectionstring = Module1.xCarrierConnectionString
         bco.xml = Request("CANCEL")
         bco.statBatchCancel()
     End Sub
