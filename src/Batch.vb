@@ -41,7 +41,7 @@ Public Class Batch
             Dim strQuery As String = String.Empty
             Dim adapter As New SqlDataAdapter
             Dim ds As New DataSet()
-            Dim dsLocation As New DataSet()
+            Dim dsServiceLevel As New DataSet()
             ' Only a case-insensitive "TRUE" selects the supplier location. Any other value,
             ' including empty, uses the company location table.
             If IsSupplier.ToUpper = "TRUE" Then
@@ -204,19 +204,16 @@ Public Class Batch
             ' This throws when the procedure returns no rows, which ends the job through the outer
             ' Catch.
             Dim ShipdateForError As String = ds.Tables(0).Rows(0)("SHIPDATE")
-            Dim arThread() As Thread
-
-            ' ReDim takes an upper bound, so each array has Rows.Count + 1 slots. Slots for rows
-            ' that start no thread stay Nothing.
-            ReDim Preserve arThread(ds.Tables(0).Rows.Count)
             Console.WriteLine("The total number of records to process are - " & ds.Tables(0).Rows.Count.ToString)
             If ds.Tables(0).Rows.Count > 0 Then
 
                 Dim shipmentThread() As System.Threading.ThreadStart
-                Dim servicelevelthread() As System.Threading.Thread
+                Dim workerThread() As System.Threading.Thread
+                ' ReDim takes an upper bound, so each array has Rows.Count + 1 slots. Slots for
+                ' rows that start no thread stay Nothing.
                 ReDim Preserve shipmentThread(ds.Tables(0).Rows.Count)
-                ReDim Preserve servicelevelthread(ds.Tables(0).Rows.Count)
-                Dim iThreadMax500 As Integer = 0
+                ReDim Preserve workerThread(ds.Tables(0).Rows.Count)
+                Dim joinStart As Integer = 0
                 Dim ithreadcount As Integer = 1
                 For i = 0 To ds.Tables(0).Rows.Count - 1
 
@@ -246,8 +243,8 @@ Public Class Batch
                                 adapter.SelectCommand.Parameters.AddWithValue("@BATCH_ID", Currentbatchid)
                                 adapter.SelectCommand.Parameters.AddWithValue("@CARRIER", ds.Tables(0).Rows(i)("CARRIER").ToString)
                                 adapter.SelectCommand.Parameters.AddWithValue("@SERVICE_LEVEL_NAME", ds.Tables(0).Rows(i)("SERVICE").ToString)
-                                dsLocation = New DataSet()
-                                adapter.Fill(dsLocation)
+                                dsServiceLevel = New DataSet()
+                                adapter.Fill(dsServiceLevel)
                             End Using
 
                         Catch ex As Exception
@@ -257,7 +254,7 @@ Public Class Batch
 
                         ' When no service level matches, the error is written to the shipment row
                         ' and no worker thread is started for it.
-                        If dsLocation.Tables(0).Rows.Count = 0 Then
+                        If dsServiceLevel.Tables(0).Rows.Count = 0 Then
                             Error_Message = "Unable to get service level code"
                             UpdateErrorInfo(ds.Tables(0).Rows(i)("ID").ToString, Error_Message)
                         ElseIf Carriername.ToUpper.StartsWith("FEDEX") Then
@@ -266,7 +263,7 @@ Public Class Batch
                             ' Every worker receives the same plantadd and accountobj instances,
                             ' not separate copies.
                             fxp.d = ds.Tables(0).Rows(i)
-                            fxp.s = dsLocation.Tables(0).Rows(0)
+                            fxp.s = dsServiceLevel.Tables(0).Rows(0)
                             fxp.service = Carrierservice
                             fxp.plant = plantadd
                             fxp.account = accountobj
@@ -282,8 +279,8 @@ Public Class Batch
                             fxp.SHIPDATE = SHIPDATE
                             fxp.SHIPTIME = SHIPTIME
                             shipmentThread(i) = New Threading.ThreadStart(AddressOf fxp.processShipment_SOAP)
-                            servicelevelthread(i) = New System.Threading.Thread(shipmentThread(i))
-                            servicelevelthread(i).Start()
+                            workerThread(i) = New System.Threading.Thread(shipmentThread(i))
+                            workerThread(i).Start()
                             Console.WriteLine("FedEX thread count" & ithreadcount & " at ID -" & ds.Tables(0).Rows(i)("ID").ToString)
                             ' ithreadcount starts at 1 and is shared by FedEx and UPS rows. This
                             ' branch pauses only when the count reaches a multiple of 1000.
@@ -291,24 +288,24 @@ Public Class Batch
                             If ithreadcount Mod 1000 = 0 Then
 
                                 ' The loop waits for the 26 thread slots starting at
-                                ' iThreadMax500. A slot that holds Nothing throws on Join and is
+                                ' joinStart. A slot that holds Nothing throws on Join and is
                                 ' skipped by the empty Catch.
-                                For threadno As Integer = iThreadMax500 To iThreadMax500 + 25
+                                For threadno As Integer = joinStart To joinStart + 25
                                     Try
-                                        servicelevelthread(threadno).Join()
+                                        workerThread(threadno).Join()
                                     Catch ex As Exception
 
                                     End Try
 
                                 Next
-                                iThreadMax500 = iThreadMax500 + 1000
+                                joinStart = joinStart + 1000
 
                             End If
                         ElseIf Carriername.ToUpper.StartsWith("UPS") Then
                             Console.WriteLine("Entered in UPS carrier condition")
                             Dim ups As New UPS_Process
                             ups.d = ds.Tables(0).Rows(i)
-                            ups.s = dsLocation.Tables(0).Rows(0)
+                            ups.s = dsServiceLevel.Tables(0).Rows(0)
                             ups.service = Carrierservice
                             ups.plant = plantadd
                             ups.account = accountobj
@@ -322,8 +319,8 @@ Public Class Batch
                             ups.SHIPDATE = SHIPDATE
                             ups.SHIPTIME = SHIPTIME
                             shipmentThread(i) = New Threading.ThreadStart(AddressOf ups.processUPSRequest)
-                            servicelevelthread(i) = New System.Threading.Thread(shipmentThread(i))
-                            servicelevelthread(i).Start()
+                            workerThread(i) = New System.Threading.Thread(shipmentThread(i))
+                            workerThread(i).Start()
                             Console.WriteLine("UPS thread count" & ithreadcount & " at ID -" & ds.Tables(0).Rows(i)("ID").ToString & " and delivery number " & ds.Tables(0).Rows(i)("REQUESTNO").ToString)
 
                             ithreadcount = ithreadcount + 1
@@ -332,15 +329,15 @@ Public Class Batch
                             ' 50.
                             If ithreadcount Mod 50 = 0 Then
 
-                                For ik As Integer = iThreadMax500 To iThreadMax500 + 25
+                                For ik As Integer = joinStart To joinStart + 25
                                     Try
-                                        servicelevelthread(ik).Join()
+                                        workerThread(ik).Join()
                                     Catch ex As Exception
 
                                     End Try
 
                                 Next
-                                iThreadMax500 = iThreadMax500 + 50
+                                joinStart = joinStart + 50
                             End If
 
                         End If
