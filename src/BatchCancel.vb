@@ -18,11 +18,9 @@ Public Class BatchCancel
     ''' FedEx or UPS shipment. Errors after the settings are read are printed, not thrown.
     ''' </summary>
     Public Sub statBatchCancel()
-        Dim strconnstring As String = connectionstring
         Dim dbtable As DataSet
-        Dim readxml As String
+        Dim strQuery As String
         Dim da As SqlDataAdapter
-        Dim thr() As Threading.Thread
 
         Dim BATCHID As String
         Dim PLANTID As String
@@ -43,12 +41,12 @@ Public Class BatchCancel
         Dim cmd As SqlCommand
         Dim dss As DataSet
         Try
-            readxml = String.Empty
+            strQuery = String.Empty
             dbtable = New DataSet
             da = New SqlDataAdapter
-            Using sqlconn0 As New SqlConnection(strconnstring)
-                readxml = "SELECT ACCOUNT_NUMBER,USER_ID,PASSWORD,URL_CONFIRM,CARRIERID,URL_ACCEPT,URLVOID FROM XCARRIER_SUPPLIER_CARRIER WHERE PLANT_ID=@PLANT_ID  AND CARRIER = 'UPS'"
-                da = New SqlDataAdapter(readxml, sqlconn0)
+            Using sqlconn0 As New SqlConnection(connectionstring)
+                strQuery = "SELECT ACCOUNT_NUMBER,USER_ID,PASSWORD,URL_CONFIRM,CARRIERID,URL_ACCEPT,URLVOID FROM XCARRIER_SUPPLIER_CARRIER WHERE PLANT_ID=@PLANT_ID  AND CARRIER = 'UPS'"
+                da = New SqlDataAdapter(strQuery, sqlconn0)
                 da.SelectCommand.Parameters.AddWithValue("@PLANT_ID", SUPPLIERPLANTID)
                 dbtable = New DataSet
                 da.Fill(dbtable)
@@ -84,8 +82,7 @@ Public Class BatchCancel
             fromdate = xml.GetElementsByTagName("FROMDATE")(0).InnerText().Trim()
             TODATE = xml.GetElementsByTagName("TODATE")(0).InnerText().Trim()
             status = xml.GetElementsByTagName("STATUS")(0).InnerText().Trim()
-            Dim sqlconn As New SqlConnection(strconnstring)
-            Using sqlconn
+            Using sqlconn As New SqlConnection(connectionstring)
                 cmd.CommandType = CommandType.StoredProcedure
                 ' Any ISSUPPIER value other than "TRUE", in any case, selects the non-supplier
                 ' procedure.
@@ -131,7 +128,6 @@ Public Class BatchCancel
                 dbtable = dss
             End Using
             shipdater = CStr(dbtable.Tables(0).Rows(0).Item("SHIPDATE"))
-            ReDim Preserve thr(dbtable.Tables(0).Rows.Count)
             If dbtable.Tables(0).Rows.Count > 0 Then
                 For k As Integer = 0 To dbtable.Tables(0).Rows.Count - 1
                     ' Each shipment has its own Try, so one failed void or lookup does not stop
@@ -149,19 +145,19 @@ Public Class BatchCancel
                         Catch ex As Exception
 
                         End Try
-                        Dim accntDS As New DataSet
-                        Using sqlconn1 As New SqlConnection(strconnstring)
+                        Dim dsServiceLevel As New DataSet
+                        Using sqlconn1 As New SqlConnection(connectionstring)
                             ' If this lookup fails or matches no row, the Tables(0).Rows(0) read
                             ' in the carrier branch throws. The row-level Catch then skips that
                             ' shipment.
                             Try
-                                readxml = "select * from XCARRIER_SERVICELEVEL where PLANT_ID=@PLANT_ID  AND CARRIER=@CARRIER  AND SERVICE_LEVEL_NAME=@SERVICE_LEVEL_NAME"
-                                da = New SqlDataAdapter(readxml, sqlconn1)
+                                strQuery = "select * from XCARRIER_SERVICELEVEL where PLANT_ID=@PLANT_ID  AND CARRIER=@CARRIER  AND SERVICE_LEVEL_NAME=@SERVICE_LEVEL_NAME"
+                                da = New SqlDataAdapter(strQuery, sqlconn1)
                                 da.SelectCommand.Parameters.AddWithValue("@PLANT_ID", PLANTID)
                                 da.SelectCommand.Parameters.AddWithValue("@CARRIER", carrierid)
                                 da.SelectCommand.Parameters.AddWithValue("@SERVICE_LEVEL_NAME", serviceType)
-                                accntDS = New DataSet
-                                da.Fill(accntDS)
+                                dsServiceLevel = New DataSet
+                                da.Fill(dsServiceLevel)
                             Catch ex As Exception
                             End Try
                         End Using
@@ -171,7 +167,7 @@ Public Class BatchCancel
                         If carrierName.StartsWith("FEDEX") Then
                             Dim wmsobj As New WMS_FEDEX
                             wmsobj.d = dbtable.Tables(0).Rows(k)
-                            wmsobj.service = accntDS.Tables(0).Rows(0)("SERVICE_LEVEL_CODE").ToString()
+                            wmsobj.service = dsServiceLevel.Tables(0).Rows(0)("SERVICE_LEVEL_CODE").ToString()
                             ' The same PLANTADDRESS and Accounts instances go to every shipment in
                             ' the loop.
                             wmsobj.plant = plantadd
@@ -185,19 +181,19 @@ Public Class BatchCancel
                             wmsobj.SUPPLIER_PLANTID = SUPPLIERPLANTID
                             wmsobj.voidShipment_SOAP()
                         ElseIf carrierName.StartsWith("UPS") Then
-                            Dim wmsobj1 As New UPS_Process
-                            wmsobj1.d = dbtable.Tables(0).Rows(k)
-                            wmsobj1.service = accntDS.Tables(0).Rows(0)("SERVICE_LEVEL_CODE").ToString()
-                            wmsobj1.plant = plantadd
-                            wmsobj1.account = accountobj
-                            wmsobj1.connectionstring = connectionstring
-                            wmsobj1.shippingurl = shippingurl
-                            wmsobj1.ubatchid = BATCHID
-                            wmsobj1.uPLANTID = PLANTID
-                            wmsobj1.TrackingNo = trackingNO
-                            wmsobj1.IsSupplier = ISSUPPIER
-                            wmsobj1.SUPPLIER_PLANTID = SUPPLIERPLANTID
-                            wmsobj1.voidShipment_SOAP()
+                            Dim ups As New UPS_Process
+                            ups.d = dbtable.Tables(0).Rows(k)
+                            ups.service = dsServiceLevel.Tables(0).Rows(0)("SERVICE_LEVEL_CODE").ToString()
+                            ups.plant = plantadd
+                            ups.account = accountobj
+                            ups.connectionstring = connectionstring
+                            ups.shippingurl = shippingurl
+                            ups.ubatchid = BATCHID
+                            ups.uPLANTID = PLANTID
+                            ups.TrackingNo = trackingNO
+                            ups.IsSupplier = ISSUPPIER
+                            ups.SUPPLIER_PLANTID = SUPPLIERPLANTID
+                            ups.voidShipment_SOAP()
                         End If
                     Catch ex As Exception
 
