@@ -10,7 +10,7 @@ Imports System.Xml
 Public Class SaveShipment
 
     Public connectionstring As String = String.Empty
-    Public XMLForDcos As XmlDocument
+    Public XMLForDocs As XmlDocument
     Public ISSupplier As String = String.Empty
     Public ECSShippingNo As Int32 = 0
 
@@ -570,7 +570,7 @@ Public Class SaveShipment
 
                 End Try
                 ' This runs whether or not the batch, package and ship-request updates succeeded.
-                SaveDocuments(XMLForDcos)
+                SaveDocuments(XMLForDocs)
 
             End If
 
@@ -628,7 +628,7 @@ Public Class SaveShipment
     ''' </summary>
     Public Sub SaveDocuments(ByVal strText As XmlDocument)
         Try
-            ' A Nothing XMLForDcos throws here into the empty catch at the end, so no documents
+            ' A Nothing XMLForDocs throws here into the empty catch at the end, so no documents
             ' are saved and nothing is logged.
             Dim docList As XmlNodeList = strText.GetElementsByTagName("DOCUMENT")
             For Each listElem As XmlElement In docList

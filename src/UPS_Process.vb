@@ -15,7 +15,7 @@ Public Class UPS_Process
     Public d As DataRow
     Public s As DataRow
     ''' <summary>
-    ''' Only used to build the request log file name at 414.
+    ''' Only used to build the file name of the request copy in processUPSRequest.
     ''' </summary>
     Public xcount As String = ""
     ''' <summary>
@@ -92,12 +92,12 @@ Public Class UPS_Process
             End Using
 
             Dim nestedds As New DataSet
-            Using nestdedconn As New SqlClient.SqlConnection(xCarrierConnectionString)
+            Using nestedconn As New SqlClient.SqlConnection(xCarrierConnectionString)
                 Try
                     nestedqrystr = "SELECT MATERIALID,DESCRIPTION,QTY,NETPRICE,INVOICEAMOUNTTAX FROM XCARRIER_SUPPLIER_BATCH_SHIPMENTS WHERE ScannedBatchID=@ScannedBatchID AND REQUESTNO=@REQUESTNO"
 
                     Console.WriteLine()
-                    Dim nestedda As New SqlClient.SqlDataAdapter(nestedqrystr, nestdedconn)
+                    Dim nestedda As New SqlClient.SqlDataAdapter(nestedqrystr, nestedconn)
                     nestedda.SelectCommand.Parameters.AddWithValue("@ScannedBatchID", d("ScannedBatchID").ToString())
                     nestedda.SelectCommand.Parameters.AddWithValue("@REQUESTNO", d("REQUESTNO").ToString())
                     nestedda.Fill(nestedds)
@@ -200,8 +200,8 @@ Public Class UPS_Process
             strRequest += "<SERVICE>UPS Ground</SERVICE>"
             strRequest += "<TRACKINGNO></TRACKINGNO>"
             strRequest += "<SHIPPEDBY>QuabeNix</SHIPPEDBY>"
-            ' Package and quantity totals both use QTY, matching the one-package-per-unit loop at
-            ' 323.
+            ' Package and quantity totals both use QTY, matching the one-package-per-unit loop
+            ' below.
             strRequest &= "<TOTALPACKAGES>" & XmlText(d("QTY")) & "</TOTALPACKAGES>"
             strRequest &= "<TOTALQUANTITY>" & XmlText(d("QTY")) & "</TOTALQUANTITY>"
             strRequest += "<PACKAGETYPE>02</PACKAGETYPE>"
@@ -214,9 +214,9 @@ Public Class UPS_Process
 
             Try
                 ' If the item query failed, nestedds has no table and Tables(0) throws. The catch
-                ' at 205 then leaves PACKAGES empty, but the request is still sent.
+                ' below then leaves PACKAGES empty, but the request is still sent.
                 If nestedds.Tables(0).Rows.Count > 0 Then
-                    For p As Integer = 0 To Convert.ToInt32(nestedds.Tables(0).Rows.Count) - 1
+                    For p As Integer = 0 To nestedds.Tables(0).Rows.Count - 1
                         strRequest += "<ITEMS>"
                         strRequest &= "<SNO>" & (p + 1) & "</SNO>"
                         strRequest &= "<PRODUCTNO>" & XmlText(nestedds.Tables(0).Rows(p)("MATERIALID")) & "</PRODUCTNO>"
@@ -423,7 +423,7 @@ Public Class UPS_Process
                 Console.WriteLine("Just before request at ID " + d("ID").ToString() + " and delivery number " + d("REQUESTNO").ToString())
                 Dim request As HttpWebRequest = WebRequest.Create("http://localhost/ECSAPI/Service.asmx")
                 ' With redirects off, a 3xx reply is returned rather than followed. It fails the
-                ' OK check at 402, so nothing is recorded for the row.
+                ' OK check below, so nothing is recorded for the row.
                 request.AllowAutoRedirect = False
                 request.Method = "POST"
                 request.ContentType = "text/xml; charset=utf-8"
@@ -438,7 +438,7 @@ Public Class UPS_Process
                 End Try
 
                 Dim response As HttpWebResponse = Nothing
-                ' 4xx and 5xx replies and connection failures raise a WebException, caught at 769.
+                ' 4xx and 5xx replies and connection failures raise a WebException, caught below.
                 ' That handler only logs, so the batch row is not marked with an error.
                 response = DirectCast(request.GetResponse(), HttpWebResponse)
 
@@ -446,7 +446,6 @@ Public Class UPS_Process
                 ' write and no log line.
                 If (response.StatusCode = HttpStatusCode.OK) Then
                     Dim responseStream As System.IO.Stream = response.GetResponseStream()
-                    Dim encoding As System.Text.Encoding = System.Text.Encoding.GetEncoding("utf-8")
                     Dim responseStreamReader As System.IO.StreamReader = New System.IO.StreamReader(responseStream)
                     Dim responsestring As String = responseStreamReader.ReadToEnd
                     responseStreamReader.Close()
@@ -463,7 +462,7 @@ Public Class UPS_Process
                         ' mode means repeated REF1/xcount pairs accumulate in one file. Write
                         ' failures are ignored.
                         Using swtemp As New StreamWriter("c:\Shipping\xml\response_" & d("REF1") & "_" & xcount & ".xml", True)
-                            ' The password was inserted escaped at 245, so this Replace escapes it
+                            ' The password was inserted escaped in the Header, so this Replace escapes it
                             ' the same way to find and mask it before the text reaches disk.
                             swtemp.WriteLine(strRequest.Replace("<v1:Password>" + XmlText(account.UPSPassword) + "</v1:Password>", "<v1:Password>****</v1:Password>"))
                         End Using
@@ -510,7 +509,7 @@ Public Class UPS_Process
                                 cmd4.Parameters.AddWithValue("@errordesc", errorstring)
                                 cmd4.Parameters.AddWithValue("@batchno", d("batchno").ToString())
                                 cmd4.Parameters.AddWithValue("@id", d("ID"))
-                                Dim cnt As Integer = cmd4.ExecuteNonQuery()
+                                cmd4.ExecuteNonQuery()
                                 cn.Close()
                             End Using
                             Console.WriteLine("Updated at ID " + d("ID").ToString() + " and delivery number " + d("REQUESTNO").ToString())
@@ -536,12 +535,12 @@ Public Class UPS_Process
                                 Dim cmd4 As New SqlClient.SqlCommand(sqlstr, cn)
                                 cmd4.Parameters.AddWithValue("@service", If(service, ""))
                                 ' Only the master tracking number goes into Tracking_No. The full
-                                ' comma list goes to SaveShipment.TRACKINGNUMS at 748.
+                                ' comma list goes to SaveShipment.TRACKINGNUMS in SaveShipmentData.
                                 cmd4.Parameters.AddWithValue("@tracking", If(MasterTracking, ""))
                                 cmd4.Parameters.AddWithValue("@freight", If(TotalFreight, ""))
                                 cmd4.Parameters.AddWithValue("@batchno", d("batchno").ToString())
                                 cmd4.Parameters.AddWithValue("@id", d("ID"))
-                                Dim cnt As Integer = cmd4.ExecuteNonQuery()
+                                cmd4.ExecuteNonQuery()
                                 cn.Close()
                             End Using
                             Console.WriteLine("Updated shipped status")
@@ -705,7 +704,7 @@ Public Class UPS_Process
                         objSaveShipment.BatchAutoID = CInt(d("ID"))
 
                         ' When REQUESTNO is DBNull, DELIVERY_NUM keeps its empty default. ToString
-                        ' at 516 then yields "".
+                        ' below then yields "".
                         If Not IsDBNull(d("REQUESTNO")) Then
                             objSaveShipment.DELIVERY_NUM = d("REQUESTNO")
                         End If
@@ -717,7 +716,7 @@ Public Class UPS_Process
                         objSaveShipment.CARRIER_DESCRIPTION = carrier
                         ' Only for requests starting with "PW" are characters 3 and 4 taken as the
                         ' order type, e.g. "PWSO1234" gives "SO". A value like "PW" or "PWX" is
-                        ' too short, so Substring throws before the guarded block at 528 and
+                        ' too short, so Substring throws before the guarded block below and
                         ' Save is skipped.
                         If d("REQUESTNO").ToString().StartsWith("PW") Then
                             objSaveShipment.ORDER_TYPE = d("REQUESTNO").ToString().Substring(2, 2)
@@ -866,8 +865,8 @@ Public Class UPS_Process
                             objSaveShipment.COST_CENTER = ""
                             objSaveShipment.SALES_ORDER = ""
                             objSaveShipment.SHIP_PROCESSED_DATE = ""
-                            ' QTY is known non-null here because Convert.ToInt32 at 323 would
-                            ' already have thrown on DBNull.
+                            ' QTY is known non-null here because Convert.ToInt32 in the package
+                            ' loop would already have thrown on DBNull.
                             objSaveShipment.QUANTITY = CType(d("QTY"), String)
 
 
@@ -897,8 +896,8 @@ Public Class UPS_Process
                                 objSaveShipment.LOGIN_ID = CType(d("LOGIN_ID"), String)
                             End If
 
-                            ' Unlike the XML at 332, this cast does not tolerate DBNull. A null
-                            ' WEIGHT throws, is caught at 760, and skips Save.
+                            ' Unlike the request XML, this cast does not tolerate DBNull. A null
+                            ' WEIGHT throws, is caught below, and skips Save.
                             objSaveShipment.TOTAL_WEIGHT = CType(d("WEIGHT"), String)
 
                             objSaveShipment.SUPPLIER_ID = ""
@@ -971,10 +970,10 @@ Public Class UPS_Process
 
                             ' SaveShipment receives the whole parsed response document along with
                             ' the scalar fields.
-                            objSaveShipment.XMLForDcos = resDoc
+                            objSaveShipment.XMLForDocs = resDoc
                             Console.WriteLine("Before save call")
 
-                            ' Save failures are logged at 761 and do not affect the batch row
+                            ' Save failures are logged below and do not affect the batch row
                             ' already updated above.
                             objSaveShipment.Save()
                         Catch ex As Exception
