@@ -130,8 +130,6 @@ Public Class SaveShipment
     ''' </summary>
     Sub Save()
         Console.WriteLine("Conection string in Save method")
-        Dim SaveCommand As New SqlCommand
-        Dim ds As New DataSet
         Dim ArrHandlingUnit As String = String.Empty
 
         ' An empty or non-numeric QUANTITY throws here, outside every Try, so the exception
@@ -169,20 +167,20 @@ Public Class SaveShipment
                     cmd.Parameters.AddWithValue("@LOGIN_ID", LOGIN_ID)
                     cmd.Parameters.AddWithValue("@CUSTOMER_ID", COMPANY_ID)
 
-                    Dim SHIPPINGNUM_IDENTITY_Output As New SqlParameter()
-                    SHIPPINGNUM_IDENTITY_Output.ParameterName = "@MAXHANDLING_UNIT"
-                    SHIPPINGNUM_IDENTITY_Output.SqlDbType = SqlDbType.NVarChar
-                    SHIPPINGNUM_IDENTITY_Output.Size = 50
+                    Dim MAXHANDLING_UNIT_Output As New SqlParameter()
+                    MAXHANDLING_UNIT_Output.ParameterName = "@MAXHANDLING_UNIT"
+                    MAXHANDLING_UNIT_Output.SqlDbType = SqlDbType.NVarChar
+                    MAXHANDLING_UNIT_Output.Size = 50
 
-                    SHIPPINGNUM_IDENTITY_Output.Direction = ParameterDirection.Output
-                    cmd.Parameters.Add(SHIPPINGNUM_IDENTITY_Output)
+                    MAXHANDLING_UNIT_Output.Direction = ParameterDirection.Output
+                    cmd.Parameters.Add(MAXHANDLING_UNIT_Output)
 
                     cn.Open()
                     cmd.Connection = cn
                     cmd.ExecuteNonQuery()
                     ' When the procedure leaves the output null, DBNull.ToString gives an empty
                     ' string, not an exception.
-                    HandlingUnit = SHIPPINGNUM_IDENTITY_Output.Value.ToString()
+                    HandlingUnit = MAXHANDLING_UNIT_Output.Value.ToString()
 
                     cn.Close()
                     WriteLOG("Handling Unit ID " & HandlingUnit.ToString())
@@ -480,7 +478,7 @@ Public Class SaveShipment
                     WriteLOG("Handling Ids count for the shipment number " & Convert.ToString(ECSShippingNo) & " " & Convert.ToString(HanArray.Length))
 
                     Dim j As Int32 = 0
-                    For Each dr As String In HanArray
+                    For Each HandlingUnitID As String In HanArray
                         Using cn As New SqlConnection(connectionstring)
                             Dim cmd As New SqlCommand()
                             Dim sql As String = String.Empty
@@ -516,7 +514,7 @@ Public Class SaveShipment
                             cmd.Parameters.AddWithValue("@TRACKING_NUM", strTrackNum)
                             cmd.Parameters.AddWithValue("@FREIGHT", Convert.ToDecimal(DISCOUNT_FREIGHT))
                             cmd.Parameters.AddWithValue("@DISCOUNT_FREIGHT", Convert.ToDecimal(DISCOUNT_FREIGHT))
-                            cmd.Parameters.AddWithValue("@HANDLING_UNIT", dr)
+                            cmd.Parameters.AddWithValue("@HANDLING_UNIT", HandlingUnitID)
 
 
                             cmd.CommandType = CommandType.Text
@@ -526,8 +524,8 @@ Public Class SaveShipment
                             cmd.ExecuteNonQuery()
                             cn.Close()
 
-                            WriteLOG("Updating Track for Handling Id " & dr)
-                            Console.WriteLine("Updated shipping number " & Convert.ToString(ECSShippingNo) & " into Package master table on ID" & Convert.ToString(dr))
+                            WriteLOG("Updating Track for Handling Id " & HandlingUnitID)
+                            Console.WriteLine("Updated shipping number " & Convert.ToString(ECSShippingNo) & " into Package master table on ID" & HandlingUnitID)
                             Console.WriteLine("Packages query" & sql)
 
                         End Using
@@ -588,8 +586,6 @@ Public Class SaveShipment
 
         Try
             Using cn As New SqlConnection(connectionstring)
-                Dim cmd As New SqlCommand()
-                Dim da As New SqlDataAdapter()
                 Dim sqlQuery As String = String.Empty
 
                 If ISSupplier.ToUpper = "TRUE" Then
@@ -611,7 +607,7 @@ Public Class SaveShipment
                         ' MAX(ID) always returns one row, even for an empty table. There its value
                         ' is NULL, so GetInt32 throws. The catch logs the error, and the function
                         ' returns its default of 0. Any other failure also returns 0.
-                        GetMAXPackID = (dr.GetInt32(0))
+                        GetMAXPackID = dr.GetInt32(0)
                     End While
                 End If
                 dr.Close()
@@ -626,11 +622,11 @@ Public Class SaveShipment
     ''' Inserts one row per DOCUMENT element, then one URL row per DOCUMENTURL inside it, all under
     ''' ECSShippingNo. That field must already be set.
     ''' </summary>
-    Public Sub SaveDocuments(ByVal strText As XmlDocument)
+    Public Sub SaveDocuments(ByVal docResponse As XmlDocument)
         Try
             ' A Nothing XMLForDocs throws here into the empty catch at the end, so no documents
             ' are saved and nothing is logged.
-            Dim docList As XmlNodeList = strText.GetElementsByTagName("DOCUMENT")
+            Dim docList As XmlNodeList = docResponse.GetElementsByTagName("DOCUMENT")
             For Each listElem As XmlElement In docList
                 ' Each DOCUMENT has its own Try, so one bad element skips only that document and
                 ' its URLs. A missing child element makes the indexer return Nothing, which throws
@@ -679,12 +675,11 @@ Public Class SaveShipment
                     Dim DocUrlStr As String
                     ' The document row is already committed before the URLs are inserted, so a URL
                     ' failure leaves that document without some or all of its links.
-                    For Each listElem1 As XmlElement In docUrl
+                    For Each urlElem As XmlElement In docUrl
 
                         Using cn As New SqlConnection(connectionstring)
                             Dim cmd As New SqlCommand()
-                            Dim sql1 As String = String.Empty
-                            DocUrlStr = listElem1.InnerText
+                            DocUrlStr = urlElem.InnerText
                             Dim sql As String = String.Empty
                             If ISSupplier.ToUpper = "TRUE" Then
 
